@@ -146,16 +146,14 @@ Namespace clsSITZ
         Private Shared ReadOnly mdicRenameM As New Dictionary(Of String, String) From {
             {"intLine", "GYO"}, {"intGYO", ""}, {"strCOLONAME", "COLOR"}, {"strSIZENAME", "SSIZE"}}
 
+        ''' <summary>SEQ is numbered within company, processing date, store, supplier and slip date, the key columns the monitor query matches.</summary>
         Public Function FncSITZ_Insert_Syori() As Boolean
             Try
                 Using cn = fncOpen(), tx = cn.BeginTransaction()
                     Dim dicKey As New Dictionary(Of String, Object)
                     dicKey("KAISYA") = mintKaisya
                     subAddFields(dicKey, mudtKey)
-                    dicKey.Remove("SEQ")
-                    dicKey.Remove("CYOUAI")
-                    Dim intSEQ As Integer = fncNextSEQ(cn, tx, "SITZT", dicKey)
-                    dicKey("CYOUAI") = mudtKey.intCYOUAI
+                    Dim intSEQ As Integer = fncNextSEQ(cn, tx, "SITZT", dicKey.Where(Function(kv) {"KAISYA", "S_DATE", "TENPO", "SIIRE", "DDATE"}.Contains(kv.Key)).ToDictionary(Function(kv) kv.Key, Function(kv) kv.Value))
                     dicKey("SEQ") = intSEQ
                     dicKey("KOSTIME") = fncKOSTIME()
                     dicKey("DELDATE") = 0

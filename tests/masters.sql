@@ -1,0 +1,25 @@
+INSERT INTO TAX VALUES (1, 20191001, 10), (2, 20191001, 8), (1, 20140401, 8);
+INSERT INTO SIIRE (KAISYA, CD, TAXCOMP, TAXKUBN, DKEI_COMP, UKEI_COMP, CYOUAI, SOUGAKU, HAHOU) VALUES
+ (1, 100, 0, 1, 0, 1, 100, 0, 1), (1, 200, 0, 1, 2, 0, 210, 1, 2), (1, 210, 1, 1, 1, 0, 210, 0, 3);
+INSERT INTO BUMON VALUES (1, 20, 2, '食品'), (1, 30, 0, '雑貨');
+INSERT INTO MAKER VALUES (1, 5, 'サンプル製菓');
+INSERT INTO HINBAN VALUES (1, 5, 'H-001', '品番の名前');
+INSERT INTO COLOR VALUES (1, 'ダークグリーン');
+INSERT INTO SIZE VALUES (2, 'Lエクストララージ');
+INSERT INTO KISETU VALUES (3, '春夏');
+INSERT INTO HINKUBN VALUES (1, 2, '菓子');
+INSERT INTO SYOHN (KAISYA, TENPO, CD, NM, SETKUB, SIIRE, MAKER, BUMON, SIRTAX, DKIN, DKINS, UKIN, UKINS,
+  HINBAN, COLONO, SIZENO, KISETU, HINKUBN1, HINKUBN2, COLOR, SSIZE, TAXNO, TAXNO_D) VALUES
+ (1, 10, 11, '外税', 0, 100, 5, 30, 0, 100, 110, 150, 165, 'H-001', 1, 2, 3, 1, 2, '緑', 'LL', 1, 1),
+ (1, 10, 28, '内税', 0, 100, 5, 30, 1, 200, 216, 300, 324, 'H-002', 1, 2, 3, 1, 2, '緑', 'LL', 2, 2),
+ (1, 10, 35, 'セット', 1, 100, 5, 30, 0, 500, 550, 800, 880, '', 0, 0, 0, 0, 0, '', '', 1, 1),
+ (1, 10, 42, '部品A', 0, 100, 5, 30, 0, 100, 110, 150, 165, '', 0, 0, 0, 0, 0, '', '', 1, 1),
+ (1, 10, 59, '部品B', 0, 100, 5, 30, 9, 50, 55, 80, 88, '', 0, 0, 0, 0, 0, '', '', 1, 1),
+ (1, 10, 66, '部門で非課税', 0, 100, 5, 20, 9, 1000, 1000, 1200, 1200, '', 0, 0, 0, 0, 0, '', '', 1, 1),
+ (1, 10, 73, '部門なし', 0, 100, 5, 99, 9, 10, 11, 20, 22, '', 0, 0, 0, 0, 0, '', '', 1, 1),
+ (1, 10, 80, '非課税', 0, 200, 5, 30, 2, 300, 300, 400, 400, '', 0, 0, 0, 0, 0, '', '', 1, 1),
+ (1, 0, 11, '全店の外税', 0, 100, 5, 30, 0, 100, 110, 150, 165, '', 0, 0, 0, 0, 0, '', '', 1, 1);
+INSERT INTO SETMF VALUES (1, 10, 35, 1, 42, 2, 100, 110, 150, 165), (1, 10, 35, 2, 59, 1, 50, 55, 80, 88);
+INSERT INTO HAC_M (KAISYA, S_DATE, TENPO, SIIRE, DENP, GYO, JAN, MAKER, BUMON, TAXKUBN, KOSU, SIKOSU,
+  DKIN, DKINS, UKIN, UKINS, HINBAN, COLONO, SIZENO, KISETU, COLONAME, SIZENAME, TAXNO, TAXNO_D, SIENDDATE) VALUES
+ (1, 20261201, 10, 100, 7001, 1, 11, 5, 30, 0, 5, 2, 90, 99, 150, 165, 'H-001', 1, 2, 3, '緑', 'LL', 1, 1, 0);
