@@ -90,22 +90,8 @@ Namespace clsIDOT
                     Dim dicKey As New Dictionary(Of String, Object)
                     subAddFields(dicKey, mudtKey)
                     dicKey.Remove("SEQ")
-                    Dim intSEQ As Integer = fncNextSEQ(cn, tx, "IDOTZT", dicKey)
-                    dicKey("SEQ") = intSEQ
-                    dicKey("KOSTIME") = fncKOSTIME()
-                    dicKey("DELDATE") = 0
-
-                    Dim dic As New Dictionary(Of String, Object)(dicKey)
-                    dic("TANTO") = mlngTANTO
-                    dic("TNMTNO") = mintTNMTNO
-                    dic("PGMID") = mstrPGMID
-                    subInsert(cn, tx, "IDOTZT", dic)
-
-                    For i As Integer = 1 To mintM_udt_Max + mintMB_udt_Max
-                        dic = New Dictionary(Of String, Object)(dicKey)
-                        subAddFields(dic, If(i <= mintM_udt_Max, mudtM(i), mudtMB(i - mintM_udt_Max)))
-                        subInsert(cn, tx, "IDOTZM", dic)
-                    Next
+                    Dim intSEQ As Integer = fncInsertSlip(cn, tx, "IDOTZ", dicKey, dicKey.Keys.ToArray(), Nothing, mlngTANTO, mintTNMTNO, mstrPGMID,
+                        mudtM.Skip(1).Take(mintM_udt_Max).Concat(mudtMB.Skip(1).Take(mintMB_udt_Max)).Cast(Of Object))
                     tx.Commit()
                     mudtKey.intSEQ = intSEQ
                 End Using

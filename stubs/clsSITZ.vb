@@ -153,35 +153,19 @@ Namespace clsSITZ
                     Dim dicKey As New Dictionary(Of String, Object)
                     dicKey("KAISYA") = mintKaisya
                     subAddFields(dicKey, mudtKey)
-                    Dim intSEQ As Integer = fncNextSEQ(cn, tx, "SITZT", dicKey.Where(Function(kv) {"KAISYA", "S_DATE", "TENPO", "SIIRE", "DDATE"}.Contains(kv.Key)).ToDictionary(Function(kv) kv.Key, Function(kv) kv.Value))
-                    dicKey("SEQ") = intSEQ
-                    dicKey("KOSTIME") = fncKOSTIME()
-                    dicKey("DELDATE") = 0
-
-                    Dim dic As New Dictionary(Of String, Object)(dicKey)
-                    subAddFields(dic, mudtT)
-                    dic("TANTO") = mlngTANTO
-                    dic("TNMTNO") = mintTNMTNO
-                    dic("PGMID") = mstrPGMID
-                    subInsert(cn, tx, "SITZT", dic)
-
-                    For i As Integer = 1 To mintM_udt_Max + mintMB_udt_Max
-                        Dim udtM As Data_M = If(i <= mintM_udt_Max, mudtM(i), mudtMB(i - mintM_udt_Max))
-                        dic = New Dictionary(Of String, Object)(dicKey)
-                        subAddFields(dic, udtM, mdicRenameM)
-                        subInsert(cn, tx, "SITZM", dic)
-                        If i <= mintM_udt_Max AndAlso udtM.intHDenp <> 0 Then
-                            Using cmd = cn.CreateCommand()
-                                cmd.Transaction = tx
-                                cmd.CommandText = "UPDATE HAC_M SET SIKOSU = SIKOSU + @p0, SIENDDATE = CASE WHEN @p1 <> 0 THEN @p1 ELSE SIENDDATE END" &
-                                    " WHERE KAISYA = @p2 AND S_DATE = @p3 AND TENPO = @p4 AND SIIRE = @p5 AND DENP = @p6 AND GYO = @p7"
-                                Dim objPrm() As Object = {udtM.intHSIKosu, udtM.intHSIENDDate, mintKaisya, udtM.intHSDate, udtM.intHTenpo, udtM.intHSiire, udtM.intHDenp, udtM.intHGyo}
-                                For p As Integer = 0 To objPrm.Length - 1
-                                    cmd.Parameters.AddWithValue("@p" & p, objPrm(p))
-                                Next
-                                cmd.ExecuteNonQuery()
-                            End Using
-                        End If
+                    Dim intSEQ As Integer = fncInsertSlip(cn, tx, "SITZ", dicKey, {"KAISYA", "S_DATE", "TENPO", "SIIRE", "DDATE"}, mudtT, mlngTANTO, mintTNMTNO, mstrPGMID,
+                        mudtM.Skip(1).Take(mintM_udt_Max).Concat(mudtMB.Skip(1).Take(mintMB_udt_Max)).Cast(Of Object), mdicRenameM)
+                    For Each udtM As Data_M In mudtM.Skip(1).Take(mintM_udt_Max).Where(Function(m) m.intHDenp <> 0)
+                        Using cmd = cn.CreateCommand()
+                            cmd.Transaction = tx
+                            cmd.CommandText = "UPDATE HAC_M SET SIKOSU = SIKOSU + @p0, SIENDDATE = CASE WHEN @p1 <> 0 THEN @p1 ELSE SIENDDATE END" &
+                                " WHERE KAISYA = @p2 AND S_DATE = @p3 AND TENPO = @p4 AND SIIRE = @p5 AND DENP = @p6 AND GYO = @p7"
+                            Dim objPrm() As Object = {udtM.intHSIKosu, udtM.intHSIENDDate, mintKaisya, udtM.intHSDate, udtM.intHTenpo, udtM.intHSiire, udtM.intHDenp, udtM.intHGyo}
+                            For p As Integer = 0 To objPrm.Length - 1
+                                cmd.Parameters.AddWithValue("@p" & p, objPrm(p))
+                            Next
+                            cmd.ExecuteNonQuery()
+                        End Using
                     Next
                     tx.Commit()
                     mudtKey.intSEQ = intSEQ

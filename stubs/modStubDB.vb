@@ -66,19 +66,37 @@ Friend Module modStubDB
         End Using
     End Sub
 
-    Friend Function fncNextSEQ(cn As SqliteConnection, tx As SqliteTransaction, strTable As String, dicKey As Dictionary(Of String, Object)) As Integer
+    ''' <summary>
+    ''' Writes a slip: the header row (the key, the next SEQ within the key columns lstSEQKey, KOSTIME,
+    ''' DELDATE, the header's fields, TANTO, TNMTNO, PGMID) and one row a line or set part. Returns SEQ.
+    ''' </summary>
+    Friend Function fncInsertSlip(cn As SqliteConnection, tx As SqliteTransaction, strTable As String, dicKey As Dictionary(Of String, Object),
+                                  lstSEQKey As String(), objT As Object, lngTANTO As Long, intTNMTNO As Integer, strPGMID As String,
+                                  lstM As IEnumerable(Of Object), Optional dicRename As Dictionary(Of String, String) = Nothing) As Integer
+        Dim intSEQ As Integer
         Using cmd = cn.CreateCommand()
             cmd.Transaction = tx
-            cmd.CommandText = "SELECT coalesce(max(SEQ), 0) + 1 FROM " & strTable & " WHERE " & String.Join(" AND ", dicKey.Keys.Select(Function(k) k & " = @" & k))
-            For Each kv In dicKey
-                cmd.Parameters.AddWithValue("@" & kv.Key, kv.Value)
+            cmd.CommandText = "SELECT coalesce(max(SEQ), 0) + 1 FROM " & strTable & "T WHERE " & String.Join(" AND ", lstSEQKey.Select(Function(k) k & " = @" & k))
+            For Each strKey As String In lstSEQKey
+                cmd.Parameters.AddWithValue("@" & strKey, dicKey(strKey))
             Next
-            Return CInt(cmd.ExecuteScalar())
+            intSEQ = CInt(cmd.ExecuteScalar())
         End Using
-    End Function
-
-    Friend Function fncKOSTIME() As Long
-        Return CLng(Date.Now.ToString("yyyyMMddHHmmss"))
+        dicKey("SEQ") = intSEQ
+        dicKey("KOSTIME") = CLng(Date.Now.ToString("yyyyMMddHHmmss"))
+        dicKey("DELDATE") = 0
+        Dim dic As New Dictionary(Of String, Object)(dicKey)
+        If objT IsNot Nothing Then subAddFields(dic, objT)
+        dic("TANTO") = lngTANTO
+        dic("TNMTNO") = intTNMTNO
+        dic("PGMID") = strPGMID
+        subInsert(cn, tx, strTable & "T", dic)
+        For Each objM As Object In lstM
+            dic = New Dictionary(Of String, Object)(dicKey)
+            subAddFields(dic, objM, dicRename)
+            subInsert(cn, tx, strTable & "M", dic)
+        Next
+        Return intSEQ
     End Function
 
 End Module
