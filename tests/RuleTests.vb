@@ -2,6 +2,14 @@
 Public Class RuleTests
 
     <Fact>
+    Public Sub 処理区分違いとファイルなしは2で終わる()
+        Dim ht As New HTRun
+        Assert.Equal(2, ht.fncRun("売上", HTRun.fncLine("21", "11", "1")))
+        Assert.Equal(2, modH0601MT.fncMain({"仕入", IO.Path.Combine(ht.strDir, "none.csv")}, IO.Path.Combine(ht.strDir, "t.ini")))
+        Assert.Equal("0", ht.fncRow("SELECT count(*) FROM SITZT"))
+    End Sub
+
+    <Fact>
     Public Sub 再実行はC済のレコードを飛ばす()
         Dim ht As New HTRun
         ht.fncRun("仕入", HTRun.fncLine("21", "11", "1"), HTRun.fncLine("21", "28", "1", "502"))
