@@ -1,4 +1,5 @@
 ' Stand-in for the maker's department master class (clsBUMON.mclsBUMON) over the SQLite table BUMON.
+
 Namespace clsBUMON
 
     Public Class mclsBUMON

@@ -1,4 +1,5 @@
 ' Stand-in for the maker's common database class (the type of gobjCommDB) and its Oracle server:
+
 ' the connection string, the slip-number counter, and SELECTs into a DataTable over SQLite.
 
 Namespace clsCommDB

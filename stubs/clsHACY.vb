@@ -1,5 +1,6 @@
 ' Stand-in for the maker's order class (clsHACY.ClsHACY) over the SQLite table HAC_M, one row an
 ' order line.
+
 Namespace clsHACY
 
     Public Class ClsHACY

@@ -1,4 +1,5 @@
 ' Stand-in for the maker's hinban master class (the type of gobjHinban) over the SQLite table HINBAN.
+
 Namespace clsHINBAN
 
     Public Class mclsHINBAN

@@ -1,5 +1,6 @@
 ' Stand-in for the maker's movement slip class (clsIDOT.ClsIDOT, the type of gobjIDOTZ) over the
 ' SQLite tables IDOTZT (one row a slip) and IDOTZM (one row a line or a set part).
+
 Namespace clsIDOT
 
     Public Class ClsIDOT

@@ -1,4 +1,5 @@
 ' Stand-in for the maker's maker master class (the type of gobjMaker) over the SQLite table MAKER.
+
 Namespace clsMAKER
 
     Public Class mclsMAKER

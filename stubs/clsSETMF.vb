@@ -1,4 +1,5 @@
 ' Stand-in for the maker's set master class (the type of gobjSETMF) over the SQLite table SETMF.
+
 Namespace clsSETMF
 
     Public Class mclsSETMF

@@ -1,4 +1,5 @@
 ' Stand-in for the maker's supplier master class (clsSIIRE.mclsSIIRE) over the SQLite table SIIRE.
+
 Namespace clsSIIRE
 
     Public Class mclsSIIRE

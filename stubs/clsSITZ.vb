@@ -1,5 +1,6 @@
 ' Stand-in for the maker's purchase and return slip class (clsSITZ.ClsSITZ) over the SQLite tables
 ' SITZT (one row a slip) and SITZM (one row a line or a set part), with the order lines in HAC_M.
+
 Namespace clsSITZ
 
     Public Class ClsSITZ

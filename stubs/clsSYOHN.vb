@@ -1,4 +1,5 @@
 ' Stand-in for the maker's product master class (clsSYOHN.mclsSYOHN) over the SQLite table SYOHN.
+
 Namespace clsSYOHN
 
     Public Class mclsSYOHN

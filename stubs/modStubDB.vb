@@ -1,4 +1,5 @@
 ' Stand-in helper for the maker's data-access libraries: the SQLite connection and the mapping of
+
 ' their structures' fields to the columns of src/schema.sql (mintCD -> CD, decDKIN -> DKIN).
 
 Friend Module modStubDB
