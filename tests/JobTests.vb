@@ -48,7 +48,7 @@ Public Class JobTests
         Dim ht As New HTRun
         Assert.Equal(0, ht.fncRun("返品Mate2", HTRun.fncLine("51", "28", "2", "901", strDKIN:="120"), HTRun.fncLine("51", "35", "1", "901")))
         Assert.Equal("2|901|3", ht.fncRow("SELECT KUBN, DENP, TKOSU FROM SITZT"))
-        Assert.Equal("120|129|129|258", ht.fncRow("SELECT DKIN, DKINS, DKINN, DKEIN FROM SITZM WHERE GYO = 1"))
+        Assert.Equal("120|129|129|258|ダークグリ", ht.fncRow("SELECT DKIN, DKINS, DKINN, DKEIN, COLOR FROM SITZM WHERE GYO = 1"))
         Assert.Equal("2", ht.fncRow("SELECT count(*) FROM SITZM WHERE BGYO > 0"))
     End Sub
 
