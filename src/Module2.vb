@@ -399,7 +399,7 @@ Module mod仕入Mate2
             intB = fncAdd仕入バラ2(udtM1, udtSYOHN)
             If intB < 0 Then
                 udtM1.intERR = 99999999
-                intReturnCD = -11
+                intReturnCD = If(gblnErrOK, -11, -1)
 
             End If
 
@@ -980,6 +980,7 @@ Module mod仕入Mate2
                 udtM1.intCOLOR_N = gobjSYOHN.mudtSYOHN(0).mintCOLOR_N
                 udtM1.intHINBAN_Flag = 0
 
+                udtM1.strNAME = ""
                 '品番マスタ 商品名設定
                 If udtM1.intMAKER <> 0 And _
                    Trim(udtM1.strHINBAN) <> "" Then

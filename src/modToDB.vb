@@ -130,9 +130,9 @@ Module modToDB
                 Case Else : intRet = fncAdd廃棄明細(strRowData, udtSYOHN, int行番号, intErrField)
             End Select
 
-            If intRet = -2 OrElse intRet = -3 OrElse intRet = -4 Then
-                Dim strMsg As String = {"仕入先", "部門", "帳合先"}(-intRet - 2)
-                Console.WriteLine("中止: レコード" & intRec & " の" & strMsg & "がマスタにありません(" & intRet & ")")
+            If intRet = -2 OrElse intRet = -3 OrElse intRet = -4 OrElse (intRet = -1 AndAlso Not gblnErrOK) Then
+                Dim strMsg As String = {"セットマスタが読めません", "仕入先がマスタにありません", "部門がマスタにありません", "帳合先がマスタにありません"}(-intRet - 1)
+                Console.WriteLine("中止: レコード" & intRec & " の" & strMsg & "(" & intRet & ")")
                 subPutLog("中止 レコード" & intRec & " Ret=" & intRet)
                 subClear(strKubun)
                 strSlipKey = Nothing

@@ -15,7 +15,8 @@ Module mod返品
     Private mudtRatePrice(4) As RatePrice          '追加 Insert実行単位
     ''' <summary>
     ''' Returns 0 when clean, and -11 to -14 when a check failed but gblnErrOK lets the row through.
-    ''' Returns -2 to -4 when processing must stop; those returns happen before anything is stored.
+    ''' Returns -1 (the set master could not be read) to -4 when processing must stop; the row is
+    ''' then not stored.
     ''' </summary>
     Public Function fncAdd返品明細(ByVal strRowData() As String, ByVal udtSYOHN As clsSYOHN.mclsSYOHN.Data, ByVal intErrField As Integer) As Integer
         Dim udtM As New clsSITZ.ClsSITZ.Data_M
@@ -286,7 +287,7 @@ Module mod返品
             intReturn = fncAdd返品バラ(udtM, udtSYOHN)
             If intReturn < 0 Then
                 udtM.intERR = 99999999
-                errchk = -11  'セットマスタ読込みエラー
+                errchk = If(gblnErrOK, -11, -1)  'セットマスタ読込みエラー
             End If
             If intReturn = 0 Then
                 udtM.intMKUBN = 0

@@ -308,7 +308,7 @@ Module mod仕入
             If intBaraRet < 0 Then
                 'バラ出力エラー
                 udtM.intERR = 99999999
-                intERR = -11
+                intERR = If(gblnErrOK, -11, -1)
             End If
 
             If intBaraRet = 0 Then
@@ -628,8 +628,6 @@ Module mod仕入
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub subClearT()
-        ' The TK totals, SZEI_TAISYO_K and TAXKKIN are not reset here. subAdd仕入合計 rewrites them
-        ' from the running totals.
         With gobjSITZ.mudtT
             .intGYO = 0
             .lngTANTO = 0
@@ -661,6 +659,12 @@ Module mod仕入
             .decTESURYO = 0
             .lngZAN = 0
             .strMEMO = " "
+
+            .decTKKEI = 0
+            .decTKKEIS = 0
+            .decTKKEIN = 0
+            .decSZEI_TAISYO_K = 0
+            .decTAXKKIN = 0
 
         End With
     End Sub

@@ -18,7 +18,8 @@ Module mod返品Mate2
 	''' <summary>
 	''' Adds one handheld line to the current slip. -2, -3 and -4 mean a master lookup failed and
 	''' the line was dropped. -12, -13 and -14 mean errors are allowed, so the line is kept and
-	''' flagged. -11 means a set could not be split.
+	''' flagged. -11 means a set could not be split; without gblnErrOK that is -1 and the line is
+	''' dropped.
 	''' </summary>
 	Function fncAdd返品明細Mate2(ByVal strRowData() As String,
 							   ByVal udtSYOHN As clsSYOHN.mclsSYOHN.Data, _
@@ -331,7 +332,7 @@ Module mod返品Mate2
 					intBara = fncAdd返品バラ(udtM, udtSYOHN)
 					If intBara < 0 Then
 						udtM.intERR = 99999999
-						intRet = -11
+						intRet = If(gblnErrOK, -11, -1)
 					End If
 					' A set with no items in the set master is stored as a single item.
 					If intBara = 0 Then
@@ -520,6 +521,7 @@ Module mod返品Mate2
 				' 20170831 564 スピードテスト対応 START
 				udtBara.intHINBAN_Flag = 0
 				' 20170831 564 スピードテスト対応 END
+				udtBara.strNAME = ""
 				If (udtBara.intMAKER <> 0) And (Not (Trim(udtBara.strHINBAN) = String.Empty) = True) Then
 					H0601HT.modH0601MT.gobjHinban.mintKAISYA = H0601HT.modH0601MT.gintIni会社
 					H0601HT.modH0601MT.gobjHinban.mintMAKER = udtBara.intMAKER

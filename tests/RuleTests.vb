@@ -37,23 +37,27 @@ Public Class RuleTests
         Assert.Equal("1", ht.fncRow("SELECT TKOSU FROM SITZT"))
     End Sub
 
-    ''' <summary>-3 comes inside the open slip; a missing supplier or chouai changes fields 9/10 and so opens its own.</summary>
+    ''' <summary>-3 and -1 (the set master not read) come inside the open slip; a missing supplier or chouai changes fields 9/10 and so opens its own.</summary>
     <Theory>
-    <InlineData("仕入", "999", "999", "11", -2, "CC-", "500,501")>
-    <InlineData("仕入", "100", "100", "73", -3, "C--", "500")>
-    <InlineData("仕入", "100", "", "11", -4, "CC-", "500,501")>
-    <InlineData("返品Mate2", "100", "100", "73", -3, "C--", "500")>
+    <InlineData("仕入", "999", "999", "11", -2, "CC-", "500,501", "")>
+    <InlineData("仕入", "100", "100", "73", -3, "C--", "500", "")>
+    <InlineData("仕入", "100", "", "11", -4, "CC-", "500,501", "")>
+    <InlineData("返品Mate2", "100", "100", "73", -3, "C--", "500", "")>
+    <InlineData("仕入", "100", "100", "35", -1, "C--", "500", "ALTER TABLE SETMF RENAME TO SETMF_X;")>
+    <InlineData("仕入Mate2", "100", "100", "35", -1, "C--", "500", "ALTER TABLE SETMF RENAME TO SETMF_X;")>
+    <InlineData("返品", "100", "100", "35", -1, "C--", "500", "ALTER TABLE SETMF RENAME TO SETMF_X;")>
+    <InlineData("返品Mate2", "100", "100", "35", -1, "C--", "500", "ALTER TABLE SETMF RENAME TO SETMF_X;")>
     Public Sub マスタなしは中止_開いた伝票は書かない_ErrOKならエラー明細(strKubun As String, strSIIRE As String, strCYOUAI As String, strJAN As String,
-                                                       intRet As Integer, strFlags As String, strDENP As String)
+                                                       intRet As Integer, strFlags As String, strDENP As String, strSQL As String)
         Dim strLines() As String = {HTRun.fncLine("51", "11", "1", "500"), HTRun.fncLine("51", "28", "1"), HTRun.fncLine("51", strJAN, "1", "501", strSIIRE, strCYOUAI)}
-        Dim ht As New HTRun
+        Dim ht As New HTRun(strSQL)
         Assert.Equal(1, ht.fncRun(strKubun, strLines))
         Assert.Contains("レコード3", ht.strOut)
         Assert.Contains("(" & intRet & ")", ht.strOut)
         Assert.Equal(strFlags, ht.fncFlags())
         Assert.Equal(strDENP, ht.fncRow("SELECT group_concat(DENP) FROM (SELECT DENP FROM SITZT ORDER BY DENP)"))
 
-        ht = New HTRun
+        ht = New HTRun(strSQL)
         ht.dicIni("ErrOK") = "1"
         Assert.Equal(0, ht.fncRun(strKubun, strLines))
         Assert.Equal("CCC", ht.fncFlags())
