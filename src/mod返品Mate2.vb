@@ -13,7 +13,7 @@ Module mod返品Mate2
 	''' Five buckets, indexes 0 to 4, filled only from outside-tax lines and reset to zero between
 	''' slips.
 	''' </summary>
-	Private mudtRatePrice(4) As H0601HT.modH0601MT.RatePrice ' 税率別の課税対象額
+	Private mudtRatePrice(4) As RatePrice ' 税率別の課税対象額
 
 	''' <summary>
 	''' Adds one handheld line to the current slip. -2, -3 and -4 mean a master lookup failed and
@@ -27,7 +27,7 @@ Module mod返品Mate2
 
 		Dim blnRet As Boolean
 
-		Dim strM As String = H0601HT.modToDB.fncMake1Line(strRowData)
+		Dim strM As String = fncMake1Line(strRowData)
 
 		Dim udtM As New clsSITZ.ClsSITZ.Data_M
 		Dim intKubn As Integer = 2
@@ -55,7 +55,7 @@ Module mod返品Mate2
 
 		' Below 60 digits the supplier starts from the product master; a value in field 9 still
 		' replaces it.
-		If (H0601HT.modH0601MT.gintDataKeta < 60) Then
+		If (gintDataKeta < 60) Then
 			intSire_Key = udtSYOHN.mintSIIRE
 		End If
 
@@ -72,37 +72,37 @@ Module mod返品Mate2
 		'オペレーターから入力された「帳合先」が「仕入先」と一致しない場合
 		If intCYOUAI_LEN = 0 Then
 			'「オペレーター指定帳合先」がないため、主に商品マスタ帳合仕入先を採用
-			H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
-			H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintKAISYA = H0601HT.modH0601MT.gintIni会社
-			H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintCD = intSire_Key
-			blnRet = H0601HT.modH0601MT.gobjSIIRE.fnc仕入先_get()
+			gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
+			gobjSIIRE.mudtSIIRE(0).mintKAISYA = gintIni会社
+			gobjSIIRE.mudtSIIRE(0).mintCD = intSire_Key
+			blnRet = gobjSIIRE.fnc仕入先_get()
 			If blnRet = False Then
-				If H0601HT.modH0601MT.gblnErrOK = True Then
+				If gblnErrOK = True Then
 					'エラー仕入は許可
 					intRet = -14
 				Else
 					Return -4   '帳合エラー  商品マスタ仕入先でも取得しなかった場合
 				End If
 			Else
-				intCYOUAI_LEN = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintCYOUAI
+				intCYOUAI_LEN = gobjSIIRE.mudtSIIRE(0).mintCYOUAI
 			End If
 		End If
 		' A chain partner that differs from the supplier must itself exist in the supplier master.
 		If intSire_Key <> intCYOUAI_LEN Then
 			If intCYOUAI_LEN = 0 Then
 				'帳合先がないため、エラー
-				If H0601HT.modH0601MT.gblnErrOK = True Then
+				If gblnErrOK = True Then
 					intRet = -14
 				Else
 					Return -4   'マスタ結合エラー
 				End If
 			Else
-				H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
-				H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintKAISYA = H0601HT.modH0601MT.gintIni会社
-				H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintCD = intCYOUAI_LEN
-				blnRet = H0601HT.modH0601MT.gobjSIIRE.fnc仕入先_get()
+				gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
+				gobjSIIRE.mudtSIIRE(0).mintKAISYA = gintIni会社
+				gobjSIIRE.mudtSIIRE(0).mintCD = intCYOUAI_LEN
+				blnRet = gobjSIIRE.fnc仕入先_get()
 				If blnRet = False Then
-					If H0601HT.modH0601MT.gblnErrOK = True Then
+					If gblnErrOK = True Then
 						intRet = -14
 					Else
 						Return -4   'マスタ結合エラー
@@ -111,12 +111,12 @@ Module mod返品Mate2
 			End If
 		End If
 
-		H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
+		gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
 
-		H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintKAISYA = H0601HT.modH0601MT.gintIni会社
-		H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintCD = intSire_Key
+		gobjSIIRE.mudtSIIRE(0).mintKAISYA = gintIni会社
+		gobjSIIRE.mudtSIIRE(0).mintCD = intSire_Key
 
-		blnRet = H0601HT.modH0601MT.gobjSIIRE.fnc仕入先_get()
+		blnRet = gobjSIIRE.fnc仕入先_get()
 		If blnRet = False Then
 			If gblnErrOK = True Then
 				intRet = -12
@@ -124,46 +124,46 @@ Module mod返品Mate2
 				Return -2   'マスタ結合エラー
 			End If
 		Else
-			intTax_Comp = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintTAXCOMP
-			intTax_Kubn = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintTAXKUBN
+			intTax_Comp = gobjSIIRE.mudtSIIRE(0).mintTAXCOMP
+			intTax_Kubn = gobjSIIRE.mudtSIIRE(0).mintTAXKUBN
 			' These rounding modes are shared values, and the set items on this line are rounded
 			' with them too.
-			H0601HT.modH0601MT.gintRound仕入_原価 = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintDKEI_COMP
-			H0601HT.modH0601MT.gintRound仕入_売価 = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintUKEI_COMP
+			gintRound仕入_原価 = gobjSIIRE.mudtSIIRE(0).mintDKEI_COMP
+			gintRound仕入_売価 = gobjSIIRE.mudtSIIRE(0).mintUKEI_COMP
 			' With type 1 the supplier master's chain partner replaces any value the operator
 			' entered.
-			If H0601HT.modH0601MT.gint帳合先Type = 1 Then
-				intCYOUAI_LEN = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintCYOUAI
+			If gint帳合先Type = 1 Then
+				intCYOUAI_LEN = gobjSIIRE.mudtSIIRE(0).mintCYOUAI
 			End If
 		End If
 
 		'M[掛返区分]
 		If udtSYOHN.mintSIRTAX = 9 Then
 			'部門マスタセット区分
-			H0601HT.modH0601MT.gobjBUMON.mudtBUMON = New clsBUMON.mclsBUMON.Data(0) {}
+			gobjBUMON.mudtBUMON = New clsBUMON.mclsBUMON.Data(0) {}
 
-			H0601HT.modH0601MT.gobjBUMON.mudtBUMON(0).mintKAISYA = H0601HT.modH0601MT.gintIni会社
-			H0601HT.modH0601MT.gobjBUMON.mudtBUMON(0).mintCD = udtSYOHN.mintBUMON
+			gobjBUMON.mudtBUMON(0).mintKAISYA = gintIni会社
+			gobjBUMON.mudtBUMON(0).mintCD = udtSYOHN.mintBUMON
 
-			blnRet = H0601HT.modH0601MT.gobjBUMON.fnc部門_get()
+			blnRet = gobjBUMON.fnc部門_get()
 			If blnRet = False Then
-				If H0601HT.modH0601MT.gblnErrOK = True Then
+				If gblnErrOK = True Then
 					intRet = -13
 				Else
 					Return -3   'マスタ結合エラー
 				End If
 			End If
-			udtSYOHN.mintSIRTAX = H0601HT.modH0601MT.gobjBUMON.mudtBUMON(0).mintSIRTAX
+			udtSYOHN.mintSIRTAX = gobjBUMON.mudtBUMON(0).mintSIRTAX
 		End If
 		'仕入先マスタ
 		'相手算定方法区分
-		If (H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintSOUGAKU = 1) And (Not ((udtSYOHN.mintSIRTAX = 2)) = True) Then
+		If (gobjSIIRE.mudtSIIRE(0).mintSOUGAKU = 1) And (Not ((udtSYOHN.mintSIRTAX = 2)) = True) Then
 			'総額の場合
 			udtSYOHN.mintSIRTAX = 1
 		End If
 
 		'key T データ作成
-		mudtKey.intS_DATE = H0601HT.modH0601MT.gintPC処理日
+		mudtKey.intS_DATE = gintPC処理日
 		mudtKey.intTENPO = strRowData(1)   '店舗
 		mudtKey.intKUBN = intKubn
 		mudtKey.intSIIRE = intSire_Key
@@ -172,7 +172,7 @@ Module mod返品Mate2
 		mudtKey.intDDATE = CInt("20" & strRowData(6))   '伝票日付
 		' Setting 1 puts the fixed value in place of the slip date, so tax rates are also looked
 		' up with it.
-		If H0601HT.modH0601MT.gint返品DDATE = 1 Then
+		If gint返品DDATE = 1 Then
 			mudtKey.intDDATE = 20991231
 		End If
 
@@ -182,24 +182,24 @@ Module mod返品Mate2
 		' again.
 		If mudtKey.intDENP <= 1 Then
 			'採番
-			H0601HT.modH0601MT.gobjCommDB.pfcGetSirtzSEQ_999()
-			mudtKey.intDENP = H0601HT.modH0601MT.gobjCommDB.mintSirtzSEQ_999
+			gobjCommDB.pfcGetSirtzSEQ_999()
+			mudtKey.intDENP = gobjCommDB.mintSirtzSEQ_999
 		End If
 
 		'M データ作成
-		H0601HT.modH0601MT.gobjSITZ.mlngTANTO = strRowData(8)   '担当者
+		gobjSITZ.mlngTANTO = strRowData(8)   '担当者
 
 		' Line numbers start at 1. Lines with zero quantity are never added, so they do not use a
 		' number.
 		udtM.intLine = mlstM.Count + 1
 		udtM.intMKUBN = udtSYOHN.mintSETKUB
 		udtM.intBGYO = 0
-		udtM.lngTANTO = H0601HT.modH0601MT.gobjSITZ.mlngTANTO
+		udtM.lngTANTO = gobjSITZ.mlngTANTO
 		udtM.intMAKER = udtSYOHN.mintMAKER
 		udtM.intBUMON = udtSYOHN.mintBUMON
 		udtM.lngJAN = udtSYOHN.mlngCD
 		udtM.intTOKUBAI = 0
-		udtM.intHAHOU = H0601HT.modH0601MT.gobjSIIRE.mudtSIIRE(0).mintHAHOU
+		udtM.intHAHOU = gobjSIIRE.mudtSIIRE(0).mintHAHOU
 		udtM.intITAK = udtSYOHN.mintITAK
 		udtM.intTAXKUBN = udtSYOHN.mintSIRTAX
 		'数量
@@ -216,15 +216,15 @@ Module mod返品Mate2
 			Case 0   '外税
 				If 0 < decDKIN Then
 					udtM.decDKIN = decDKIN
-					udtM.decDKINS = fncGet税込額(udtM.decDKIN, H0601HT.modH0601MT.gint端数処理, udtSYOHN, H0601HT.modH0601MT.TaxNo.D, mudtKey.intDDATE)
+					udtM.decDKINS = fncGet税込額(udtM.decDKIN, gint端数処理, udtSYOHN, TaxNo.D, mudtKey.intDDATE)
 				End If
 				If 0 < decUKIN Then
 					udtM.decUKINS = decUKIN
-					udtM.decUKIN = fncGet税抜額(udtM.decUKINS, H0601HT.modH0601MT.gint端数処理, udtSYOHN, H0601HT.modH0601MT.TaxNo.No1, mudtKey.intS_DATE)
+					udtM.decUKIN = fncGet税抜額(udtM.decUKINS, gint端数処理, udtSYOHN, TaxNo.No1, mudtKey.intS_DATE)
 					' 9)単価 : ０時現在の売価単価を採用し、追加した商品の売価単価には適用しない 対応
-					If H0601HT.modH0601MT.gintHT売価税種別 = 1 Then
+					If gintHT売価税種別 = 1 Then
 						udtM.decUKIN = decUKIN
-						udtM.decUKINS = fncGet税込額(udtM.decUKIN, H0601HT.modH0601MT.gint端数処理, udtSYOHN, H0601HT.modH0601MT.TaxNo.No1, mudtKey.intS_DATE)
+						udtM.decUKINS = fncGet税込額(udtM.decUKIN, gint端数処理, udtSYOHN, TaxNo.No1, mudtKey.intS_DATE)
 					End If
 				End If
 				' The net unit price is the tax-exclusive price for outside-tax lines, the
@@ -236,15 +236,15 @@ Module mod返品Mate2
 			Case 1   '内税
 				If 0 < decDKIN Then
 					udtM.decDKIN = decDKIN
-					udtM.decDKINS = fncGet税込額(udtM.decDKIN, H0601HT.modH0601MT.gint端数処理, udtSYOHN, H0601HT.modH0601MT.TaxNo.D, mudtKey.intDDATE)
+					udtM.decDKINS = fncGet税込額(udtM.decDKIN, gint端数処理, udtSYOHN, TaxNo.D, mudtKey.intDDATE)
 				End If
 				If 0 < decUKIN Then
 					udtM.decUKINS = decUKIN
-					udtM.decUKIN = fncGet税抜額(udtM.decUKINS, H0601HT.modH0601MT.gint端数処理, udtSYOHN, H0601HT.modH0601MT.TaxNo.No1, mudtKey.intS_DATE)
+					udtM.decUKIN = fncGet税抜額(udtM.decUKINS, gint端数処理, udtSYOHN, TaxNo.No1, mudtKey.intS_DATE)
 					' 9)単価 : ０時現在の売価単価を採用し、追加した商品の売価単価には適用しない 対応
-					If H0601HT.modH0601MT.gintHT売価税種別 = 1 Then
+					If gintHT売価税種別 = 1 Then
 						udtM.decUKIN = decUKIN
-						udtM.decUKINS = fncGet税込額(udtM.decUKIN, H0601HT.modH0601MT.gint端数処理, udtSYOHN, H0601HT.modH0601MT.TaxNo.No1, mudtKey.intS_DATE)
+						udtM.decUKINS = fncGet税込額(udtM.decUKIN, gint端数処理, udtSYOHN, TaxNo.No1, mudtKey.intS_DATE)
 					End If
 				End If
 				udtM.decDKINN = udtM.decDKINS
@@ -264,13 +264,13 @@ Module mod返品Mate2
 		End Select
 
 		'伝票金額計算
-		udtM.decDKEIN = fncRound(udtM.decDKINN * udtM.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_原価)
-		udtM.decUKEIN = fncRound(udtM.decUKINN * udtM.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_売価)
+		udtM.decDKEIN = fncRound(udtM.decDKINN * udtM.decKOSU, 0, gintRound仕入_原価)
+		udtM.decUKEIN = fncRound(udtM.decUKINN * udtM.decKOSU, 0, gintRound仕入_売価)
 
-		udtM.decDKEI = fncRound(udtM.decDKIN * udtM.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_原価)
-		udtM.decDKEIS = fncRound(udtM.decDKINS * udtM.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_原価)
-		udtM.decUKEI = fncRound(udtM.decUKIN * udtM.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_売価)
-		udtM.decUKEIS = fncRound(udtM.decUKINS * udtM.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_売価)
+		udtM.decDKEI = fncRound(udtM.decDKIN * udtM.decKOSU, 0, gintRound仕入_原価)
+		udtM.decDKEIS = fncRound(udtM.decDKINS * udtM.decKOSU, 0, gintRound仕入_原価)
+		udtM.decUKEI = fncRound(udtM.decUKIN * udtM.decKOSU, 0, gintRound仕入_売価)
+		udtM.decUKEIS = fncRound(udtM.decUKINS * udtM.decKOSU, 0, gintRound仕入_売価)
 		udtM.intZKOSIN = 0
 		udtM.intchkDelete = 0
 		' 99999999 marks the line as an error line, and it is left out of the slip totals.
@@ -288,17 +288,17 @@ Module mod返品Mate2
 		udtM.decKKEIS = udtM.decDKEIS
 		udtM.decKKEIN = udtM.decDKEIN
 		udtM.decPKEIN = 0
-		If H0601HT.modH0601MT.gblnColorNameType = True Then
+		If gblnColorNameType = True Then
 			udtM.strCOLONAME = udtSYOHN.mstrCOLOR
 		Else     'コードに紐づくマスタから取得
-			udtM.strCOLONAME = fncGetNM_MyTable(H0601HT.modMyMF_IndexGet.gdtbCOLOR, udtSYOHN.mintCOLONO)
+			udtM.strCOLONAME = fncGetNM_MyTable(gdtbCOLOR, udtSYOHN.mintCOLONO)
 			udtM.strCOLONAME = fncTrimByteSize(udtM.strCOLONAME, 10)
 		End If
 
-		If H0601HT.modH0601MT.gblnSizeNameType = True Then
+		If gblnSizeNameType = True Then
 			udtM.strSIZENAME = udtSYOHN.mstrSSIZE
 		Else     'コードに紐づくマスタから取得
-			udtM.strSIZENAME = fncGetNM_MyTable(H0601HT.modMyMF_IndexGet.gdtbSIZE, udtSYOHN.mintSIZENO)
+			udtM.strSIZENAME = fncGetNM_MyTable(gdtbSIZE, udtSYOHN.mintSIZENO)
 			udtM.strSIZENAME = fncTrimByteSize(udtM.strSIZENAME, 10)
 		End If
 
@@ -320,9 +320,9 @@ Module mod返品Mate2
 		udtM.intCOLOR_N = udtSYOHN.mintCOLOR_N
 
 		udtM.intTAXNO = udtSYOHN.EffectiveTaxNo1
-		udtM.decTAXRATE = H0601HT.modH0601MT.GetTaxRate(modH0601MT.TaxNo.No1, udtSYOHN, mudtKey.intDDATE)
+		udtM.decTAXRATE = GetTaxRate(TaxNo.No1, udtSYOHN, mudtKey.intDDATE)
 		udtM.intTAXNO_D = udtSYOHN.EffectiveTaxNoD
-		udtM.decTAXRATE_D = H0601HT.modH0601MT.GetTaxRate(modH0601MT.TaxNo.D, udtSYOHN, mudtKey.intDDATE)
+		udtM.decTAXRATE_D = GetTaxRate(TaxNo.D, udtSYOHN, mudtKey.intDDATE)
 
 		' A set is split only when the line has no error and a nonzero quantity.
 		If udtSYOHN.mintSETKUB = 1 Then
@@ -350,7 +350,7 @@ Module mod返品Mate2
 				'明細追加 
 				mlstM.Add(udtM)
 			End If
-			mlstRecNum.Add(H0601HT.modToDB.glngNowRecNum)
+			mlstRecNum.Add(glngNowRecNum)
 		End If
 
 		'仕入先集計
@@ -379,17 +379,17 @@ Module mod返品Mate2
 		Dim intColor_Speace As Integer = 10 'バラ商品の色名のスペース
 		Dim intTax_Kubn As Integer = 0
 
-		With H0601HT.modH0601MT.gobjSETMF
+		With gobjSETMF
 			.mintKaisya = udtSYOHN.mintKAISYA
 			.mintTenpo = udtSYOHN.mintTENPO
 			.mlngCd = udtSYOHN.mlngCD
 			' With lock setting 1 the set master is read at company level, using store 0.
-			If H0601HT.modH0601MT.gintSyohnTenpoLock = 1 Then
+			If gintSyohnTenpoLock = 1 Then
 				.mintTenpo = 0   '商品マスタロック単位が企業
 			End If
 		End With
 
-		intCount = H0601HT.modH0601MT.gobjSETMF.fncGetAll
+		intCount = gobjSETMF.fncGetAll
 		If intCount <= 0 Then    'DBエラー
 			Return intCount
 		End If
@@ -397,42 +397,42 @@ Module mod返品Mate2
 		' Set master entries start at index 1.
 		For intLoop = 1 To intCount
 
-			H0601HT.modH0601MT.gobjSYOHN.sub商品_Clear_All()
+			gobjSYOHN.sub商品_Clear_All()
 
 			'商品マスタ読込み
-			H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKAISYA = H0601HT.modH0601MT.gintIni会社
-			H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintTENPO = udtSYOHN.mintTENPO
-			H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mlngCD = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mlngJAN
+			gobjSYOHN.mudtSYOHN(0).mintKAISYA = gintIni会社
+			gobjSYOHN.mudtSYOHN(0).mintTENPO = udtSYOHN.mintTENPO
+			gobjSYOHN.mudtSYOHN(0).mlngCD = gobjSETMF.mudtSETMF(intLoop).mlngJAN
 
-			blnRet = H0601HT.modH0601MT.gobjSYOHN.fnc商品_get
+			blnRet = gobjSYOHN.fnc商品_get
 			If blnRet = True Or blnErrOK Then
 
 				' The items keep the set's line number, and intBGYO ties each item to its place in
 				' the set.
 				udtBara.intLine = udtM.intLine
-				udtBara.intMKUBN = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintSETKUB
-				udtBara.intBGYO = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mintGYO
+				udtBara.intMKUBN = gobjSYOHN.mudtSYOHN(0).mintSETKUB
+				udtBara.intBGYO = gobjSETMF.mudtSETMF(intLoop).mintGYO
 				udtBara.lngTANTO = udtM.lngTANTO
-				udtBara.intMAKER = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintMAKER
-				udtBara.intBUMON = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintBUMON
-				udtBara.lngJAN = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mlngJAN
+				udtBara.intMAKER = gobjSYOHN.mudtSYOHN(0).mintMAKER
+				udtBara.intBUMON = gobjSYOHN.mudtSYOHN(0).mintBUMON
+				udtBara.lngJAN = gobjSETMF.mudtSETMF(intLoop).mlngJAN
 				udtBara.intTOKUBAI = 0
 
 				udtBara.intHAHOU = udtM.intHAHOU
-				udtBara.intITAK = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintITAK
-				udtBara.intTAXKUBN = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintSIRTAX
+				udtBara.intITAK = gobjSYOHN.mudtSYOHN(0).mintITAK
+				udtBara.intTAXKUBN = gobjSYOHN.mudtSYOHN(0).mintSIRTAX
 				' The item quantity is the quantity per set times the sets returned. For example,
 				' 2 per set times 3 sets gives 6.
-				udtBara.decKOSU = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mdecKOSU * udtM.decKOSU '個数
-				udtBara.decDKIN = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mdecDKIN
-				udtBara.decDKINS = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mdecDKINS
-				udtBara.decUKIN = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mdecUKIN
-				udtBara.decUKINS = H0601HT.modH0601MT.gobjSETMF.mudtSETMF(intLoop).mdecUKINS
+				udtBara.decKOSU = gobjSETMF.mudtSETMF(intLoop).mdecKOSU * udtM.decKOSU '個数
+				udtBara.decDKIN = gobjSETMF.mudtSETMF(intLoop).mdecDKIN
+				udtBara.decDKINS = gobjSETMF.mudtSETMF(intLoop).mdecDKINS
+				udtBara.decUKIN = gobjSETMF.mudtSETMF(intLoop).mdecUKIN
+				udtBara.decUKINS = gobjSETMF.mudtSETMF(intLoop).mdecUKINS
 
-				udtBara.decDKEI = fncRound(udtBara.decDKIN * udtBara.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_原価)
-				udtBara.decDKEIS = fncRound(udtBara.decDKINS * udtBara.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_原価)
-				udtBara.decUKEI = fncRound(udtBara.decUKIN * udtBara.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_売価)
-				udtBara.decUKEIS = fncRound(udtBara.decUKINS * udtBara.decKOSU, 0, H0601HT.modH0601MT.gintRound仕入_売価)
+				udtBara.decDKEI = fncRound(udtBara.decDKIN * udtBara.decKOSU, 0, gintRound仕入_原価)
+				udtBara.decDKEIS = fncRound(udtBara.decDKINS * udtBara.decKOSU, 0, gintRound仕入_原価)
+				udtBara.decUKEI = fncRound(udtBara.decUKIN * udtBara.decKOSU, 0, gintRound仕入_売価)
+				udtBara.decUKEIS = fncRound(udtBara.decUKINS * udtBara.decKOSU, 0, gintRound仕入_売価)
 
 				udtBara.intZKOSIN = 0
 
@@ -453,20 +453,20 @@ Module mod返品Mate2
 
 				If udtBara.intTAXKUBN = 9 Then
 					'部門マスタセット区分
-					H0601HT.modH0601MT.gobjBUMON.mudtBUMON = New clsBUMON.mclsBUMON.Data(0) {}
+					gobjBUMON.mudtBUMON = New clsBUMON.mclsBUMON.Data(0) {}
 
-					H0601HT.modH0601MT.gobjBUMON.mudtBUMON(0).mintKAISYA = H0601HT.modH0601MT.gintIni会社
-					H0601HT.modH0601MT.gobjBUMON.mudtBUMON(0).mintCD = udtBara.intBUMON
+					gobjBUMON.mudtBUMON(0).mintKAISYA = gintIni会社
+					gobjBUMON.mudtBUMON(0).mintCD = udtBara.intBUMON
 
-					If H0601HT.modH0601MT.gobjBUMON.fnc部門_get() = True Then
-						udtBara.intTAXKUBN = H0601HT.modH0601MT.gobjBUMON.mudtBUMON(0).mintSIRTAX
+					If gobjBUMON.fnc部門_get() = True Then
+						udtBara.intTAXKUBN = gobjBUMON.mudtBUMON(0).mintSIRTAX
 					End If
 				End If
 
-				udtBara.strHINBAN = "" & H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mstrHINBAN
-				udtBara.intCOLONO = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintCOLONO
-				udtBara.intSIZENO = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintSIZENO
-				udtBara.intKISETU = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKISETU
+				udtBara.strHINBAN = "" & gobjSYOHN.mudtSYOHN(0).mstrHINBAN
+				udtBara.intCOLONO = gobjSYOHN.mudtSYOHN(0).mintCOLONO
+				udtBara.intSIZENO = gobjSYOHN.mudtSYOHN(0).mintSIZENO
+				udtBara.intKISETU = gobjSYOHN.mudtSYOHN(0).mintKISETU
 
 				udtBara.decKKEIN = udtBara.decDKEIN '掛計-内税込み
 				udtBara.decPKEIN = 0  'P計-内税込み
@@ -477,34 +477,34 @@ Module mod返品Mate2
 				udtBara.intNDATE1 = 0
 				' 20170831 564 スピードテスト対応 END
 
-				udtBara.intKIKAKCD1 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKIKAKCD1
-				udtBara.intKIKAKCD2 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKIKAKCD2
-				udtBara.intKIKAKCD3 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKIKAKCD3
-				udtBara.intKIKAKCD4 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKIKAKCD4
-				udtBara.intKIKAKCD5 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKIKAKCD5
-				udtBara.intKIKAKCD6 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintKIKAKCD6
-				udtBara.intHINKUBN1 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintHINKUBN1
-				udtBara.intHINKUBN2 = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintHINKUBN2
-				udtBara.intGENKA = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintGENKA
-				udtBara.intPRES = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintPRES
+				udtBara.intKIKAKCD1 = gobjSYOHN.mudtSYOHN(0).mintKIKAKCD1
+				udtBara.intKIKAKCD2 = gobjSYOHN.mudtSYOHN(0).mintKIKAKCD2
+				udtBara.intKIKAKCD3 = gobjSYOHN.mudtSYOHN(0).mintKIKAKCD3
+				udtBara.intKIKAKCD4 = gobjSYOHN.mudtSYOHN(0).mintKIKAKCD4
+				udtBara.intKIKAKCD5 = gobjSYOHN.mudtSYOHN(0).mintKIKAKCD5
+				udtBara.intKIKAKCD6 = gobjSYOHN.mudtSYOHN(0).mintKIKAKCD6
+				udtBara.intHINKUBN1 = gobjSYOHN.mudtSYOHN(0).mintHINKUBN1
+				udtBara.intHINKUBN2 = gobjSYOHN.mudtSYOHN(0).mintHINKUBN2
+				udtBara.intGENKA = gobjSYOHN.mudtSYOHN(0).mintGENKA
+				udtBara.intPRES = gobjSYOHN.mudtSYOHN(0).mintPRES
 				udtBara.intMGyo = 0
 
-				If H0601HT.modH0601MT.gblnColorNameType = True Then
-					udtBara.strCOLONAME = "" & H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mstrCOLOR
+				If gblnColorNameType = True Then
+					udtBara.strCOLONAME = "" & gobjSYOHN.mudtSYOHN(0).mstrCOLOR
 				Else     'コードに紐づくマスタから取得
-					strName = fncGetNM_MyTable(H0601HT.modMyMF_IndexGet.gdtbCOLOR, udtBara.intCOLONO)
+					strName = fncGetNM_MyTable(gdtbCOLOR, udtBara.intCOLONO)
 					udtBara.strCOLONAME = fncTrimByteSize(strName, intColor_Speace)
 				End If
 
-				If H0601HT.modH0601MT.gblnSizeNameType = True Then
-					udtBara.strSIZENAME = "" & H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mstrSSIZE
+				If gblnSizeNameType = True Then
+					udtBara.strSIZENAME = "" & gobjSYOHN.mudtSYOHN(0).mstrSSIZE
 				Else     'コードに紐づくマスタから取得
-					strName = fncGetNM_MyTable(H0601HT.modMyMF_IndexGet.gdtbSIZE, udtBara.intSIZENO)
+					strName = fncGetNM_MyTable(gdtbSIZE, udtBara.intSIZENO)
 					udtBara.strSIZENAME = fncTrimByteSize(strName, intColor_Speace)
 				End If
 
 				udtBara.strHINKUBNNM = fncGet品番区分名称(udtBara.intHINKUBN1, udtBara.intHINKUBN2)
-				udtBara.strKISETUNM = fncGetNM_MyTable(H0601HT.modMyMF_IndexGet.gdtb季節, udtBara.intKISETU)
+				udtBara.strKISETUNM = fncGetNM_MyTable(gdtb季節, udtBara.intKISETU)
 
 				'20120208 日付ずれ対応 RESV_品番分類 START
 				udtBara.strBUMONNM = ""
@@ -514,8 +514,8 @@ Module mod返品Mate2
 				udtBara.intTAG_Flag = 0
 				'20120208 日付ずれ対応 RESV_品番分類 END
 
-				udtBara.intHINBAN_N = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintHINBAN_N
-				udtBara.intCOLOR_N = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).mintCOLOR_N
+				udtBara.intHINBAN_N = gobjSYOHN.mudtSYOHN(0).mintHINBAN_N
+				udtBara.intCOLOR_N = gobjSYOHN.mudtSYOHN(0).mintCOLOR_N
 
 				'M[品番名称]
 				' 20170831 564 スピードテスト対応 START
@@ -523,11 +523,11 @@ Module mod返品Mate2
 				' 20170831 564 スピードテスト対応 END
 				udtBara.strNAME = ""
 				If (udtBara.intMAKER <> 0) And (Not (Trim(udtBara.strHINBAN) = String.Empty) = True) Then
-					H0601HT.modH0601MT.gobjHinban.mintKAISYA = H0601HT.modH0601MT.gintIni会社
-					H0601HT.modH0601MT.gobjHinban.mintMAKER = udtBara.intMAKER
-					H0601HT.modH0601MT.gobjHinban.mstrHINBAN = "" & udtBara.strHINBAN    '品番
-					If H0601HT.modH0601MT.gobjHinban.Fnc品番_Check = True Then
-						udtBara.strNAME = "" & H0601HT.modH0601MT.gobjHinban.mstrHINBAN_NM
+					gobjHinban.mintKAISYA = gintIni会社
+					gobjHinban.mintMAKER = udtBara.intMAKER
+					gobjHinban.mstrHINBAN = "" & udtBara.strHINBAN    '品番
+					If gobjHinban.Fnc品番_Check = True Then
+						udtBara.strNAME = "" & gobjHinban.mstrHINBAN_NM
 					End If
 				End If
 
@@ -547,10 +547,10 @@ Module mod返品Mate2
 				udtBara.decZUKEI_Old = 0
 				' 20170831 564 スピードテスト対応 END
 
-				udtBara.intTAXNO = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1
-				udtBara.decTAXRATE = H0601HT.modH0601MT.GetTaxRate(modH0601MT.TaxNo.No1, H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0), mudtKey.intDDATE)
-				udtBara.intTAXNO_D = H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD
-				udtBara.decTAXRATE_D = H0601HT.modH0601MT.GetTaxRate(modH0601MT.TaxNo.D, H0601HT.modH0601MT.gobjSYOHN.mudtSYOHN(0), mudtKey.intDDATE)
+				udtBara.intTAXNO = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNo1
+				udtBara.decTAXRATE = GetTaxRate(TaxNo.No1, gobjSYOHN.mudtSYOHN(0), mudtKey.intDDATE)
+				udtBara.intTAXNO_D = gobjSYOHN.mudtSYOHN(0).EffectiveTaxNoD
+				udtBara.decTAXRATE_D = GetTaxRate(TaxNo.D, gobjSYOHN.mudtSYOHN(0), mudtKey.intDDATE)
 
 				mlstBara.Add(udtBara)
 
@@ -572,36 +572,36 @@ Module mod返品Mate2
 		'------------------------------------------------------------
 		'訂正分
 		'------------------------------------------------------------
-		ReDim H0601HT.modH0601MT.gobjSITZ.mudtM(mlstM.Count)
-		ReDim H0601HT.modH0601MT.gobjSITZ.mudtMB(mlstBara.Count)
+		ReDim gobjSITZ.mudtM(mlstM.Count)
+		ReDim gobjSITZ.mudtMB(mlstBara.Count)
 
-		mlstM.CopyTo(H0601HT.modH0601MT.gobjSITZ.mudtM, 1)
-		mlstBara.CopyTo(H0601HT.modH0601MT.gobjSITZ.mudtMB, 1)
+		mlstM.CopyTo(gobjSITZ.mudtM, 1)
+		mlstBara.CopyTo(gobjSITZ.mudtMB, 1)
 
 		' Below 60 digits the slip is always numbered again. Otherwise only numbers at or below
 		' the automatic limit are replaced.
-		If H0601HT.modH0601MT.gintDataKeta < 60 Or mudtKey.intDENP <= H0601HT.modH0601MT.gint自動伝票番号 Then
+		If gintDataKeta < 60 Or mudtKey.intDENP <= gint自動伝票番号 Then
 			'採番
-			H0601HT.modH0601MT.gobjCommDB.pfcGetSirtzSEQ_999()
-			mudtKey.intDENP = H0601HT.modH0601MT.gobjCommDB.mintSirtzSEQ_999
+			gobjCommDB.pfcGetSirtzSEQ_999()
+			mudtKey.intDENP = gobjCommDB.mintSirtzSEQ_999
 		End If
 
-		H0601HT.modH0601MT.gobjSITZ.mudtKey = mudtKey
+		gobjSITZ.mudtKey = mudtKey
 
-		With H0601HT.modH0601MT.gobjSITZ
-			.mintTNMTNO = H0601HT.modH0601MT.gintIni端末
-			.mintKaisya = H0601HT.modH0601MT.gintIni会社
-			.mstrPGMID = H0601HT.modH0601MT.gstrPGMID
+		With gobjSITZ
+			.mintTNMTNO = gintIni端末
+			.mintKaisya = gintIni会社
+			.mstrPGMID = gstrPGMID
 
-			.mintM_udt_Max = H0601HT.modH0601MT.gobjSITZ.mudtM.Length - 1
-			.mintMB_udt_Max = H0601HT.modH0601MT.gobjSITZ.mudtMB.Length - 1
+			.mintM_udt_Max = gobjSITZ.mudtM.Length - 1
+			.mintMB_udt_Max = gobjSITZ.mudtMB.Length - 1
 
 		End With
 
 		' The write is tried up to three times, with a five-second wait between tries but none
 		' after the last. The loop always leaves by Exit For, so i is the number of tries made.
 		For i = 1 To 3
-			blnRet = H0601HT.modH0601MT.gobjSITZ.FncSITZ_Insert_Syori()
+			blnRet = gobjSITZ.FncSITZ_Insert_Syori()
 			If blnRet = True Or i = 3 Then
 				Exit For
 			Else
@@ -614,16 +614,16 @@ Module mod返品Mate2
 			fncReWriteFlg_C(mlstRecNum)
 
 			'リスト追加
-			H0601HT.mod仕入.glstKey_SITZ.Add(H0601HT.modH0601MT.gobjSITZ.mudtKey)
+			glstKey_SITZ.Add(gobjSITZ.mudtKey)
 		Else
 			' A failed slip adds its detail line count, not one, to the failure count.
-			gint書込失敗件数 = gint書込失敗件数 + H0601HT.modH0601MT.gobjSITZ.mintM_udt_Max
+			gint書込失敗件数 = gint書込失敗件数 + gobjSITZ.mintM_udt_Max
 		End If
 
-		H0601HT.modH0601MT.subPutLog("返品Mate2Insert Ret=" & blnRet.ToString & "  リトライ回数=" & i.ToString & "  明細件数=" & H0601HT.modH0601MT.gobjSITZ.mintM_udt_Max.ToString & "  バラ件数=" & H0601HT.modH0601MT.gobjSITZ.mintMB_udt_Max.ToString)
+		subPutLog("返品Mate2Insert Ret=" & blnRet.ToString & "  リトライ回数=" & i.ToString & "  明細件数=" & gobjSITZ.mintM_udt_Max.ToString & "  バラ件数=" & gobjSITZ.mintMB_udt_Max.ToString)
 
 		'初期化
-		H0601HT.mod仕入.subClearT()
+		subClearT()
 
 		' This must run before the next slip, or its lines, record numbers and tax buckets would
 		' carry over.
@@ -645,7 +645,7 @@ Module mod返品Mate2
 		Dim decTSYOHN As Decimal = 0
 		decTSYOHN = 0
 
-		With H0601HT.modH0601MT.gobjSITZ
+		With gobjSITZ
 			.mudtT.lngTANTO = udtM.lngTANTO
 			.mudtT.decTKOSU = .mudtT.decTKOSU + udtM.decKOSU
 			.mudtT.decTDKEI = .mudtT.decTDKEI + udtM.decDKEI
@@ -661,7 +661,7 @@ Module mod返品Mate2
 					.mudtT.decSZEI_TAISYO_D = .mudtT.decSZEI_TAISYO_D + udtM.decDKEI
 					.mudtT.decSZEI_TAISYO_U = .mudtT.decSZEI_TAISYO_U + udtM.decUKEI
 					' 課税対象額（税率別）を集計する
-					Call H0601HT.modH0601MT.SetPriceAtTaxRate(udtM, mudtRatePrice)
+					Call SetPriceAtTaxRate(udtM, mudtRatePrice)
 				Case 1   '内税
 					.mudtT.decUZEI_TAISYO_D = .mudtT.decUZEI_TAISYO_D + udtM.decDKEI
 					.mudtT.decUZEI_TAISYO_U = .mudtT.decUZEI_TAISYO_U + udtM.decUKEI
@@ -670,7 +670,7 @@ Module mod返品Mate2
 					.mudtT.decHZEI_TAISYO_U = .mudtT.decHZEI_TAISYO_U + udtM.decUKEI
 			End Select
 			' 合計税額を計算する
-			decTSYOHN = H0601HT.modH0601MT.Get合計税込額(mudtRatePrice, intTAXCOMP)
+			decTSYOHN = Get合計税込額(mudtRatePrice, intTAXCOMP)
 
 			.mudtT.decNEBIKI = 0
 			.mudtT.decSORYO = 0
