@@ -35,7 +35,7 @@ Module mod返品Mate2
 		Dim intSire_Key As Integer = 0
 		Dim intTax_Comp As Integer = 0
 		Dim intTax_Kubn As Integer = 0
-		Dim intCYOUAI_LEN As Integer = 0
+		Dim intCYOUAI As Integer = 0
 		Dim intRet As Integer = 0
 
 		Dim decDKIN As Decimal = 0
@@ -61,7 +61,7 @@ Module mod返品Mate2
 
 		'帳合先
 		If Not (String.IsNullOrWhiteSpace(strRowData(10))) Then
-			intCYOUAI_LEN = CInt(strRowData(10))
+			intCYOUAI = CInt(strRowData(10))
 		End If
 
 		'仕入先
@@ -70,7 +70,7 @@ Module mod返品Mate2
 		End If
 
 		'オペレーターから入力された「帳合先」が「仕入先」と一致しない場合
-		If intCYOUAI_LEN = 0 Then
+		If intCYOUAI = 0 Then
 			'「オペレーター指定帳合先」がないため、主に商品マスタ帳合仕入先を採用
 			gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
 			gobjSIIRE.mudtSIIRE(0).mintKAISYA = gintIni会社
@@ -84,12 +84,12 @@ Module mod返品Mate2
 					Return -4   '帳合エラー  商品マスタ仕入先でも取得しなかった場合
 				End If
 			Else
-				intCYOUAI_LEN = gobjSIIRE.mudtSIIRE(0).mintCYOUAI
+				intCYOUAI = gobjSIIRE.mudtSIIRE(0).mintCYOUAI
 			End If
 		End If
 		' A chain partner that differs from the supplier must itself exist in the supplier master.
-		If intSire_Key <> intCYOUAI_LEN Then
-			If intCYOUAI_LEN = 0 Then
+		If intSire_Key <> intCYOUAI Then
+			If intCYOUAI = 0 Then
 				'帳合先がないため、エラー
 				If gblnErrOK = True Then
 					intRet = -14
@@ -99,7 +99,7 @@ Module mod返品Mate2
 			Else
 				gobjSIIRE.mudtSIIRE = New clsSIIRE.mclsSIIRE.Data(0) {}
 				gobjSIIRE.mudtSIIRE(0).mintKAISYA = gintIni会社
-				gobjSIIRE.mudtSIIRE(0).mintCD = intCYOUAI_LEN
+				gobjSIIRE.mudtSIIRE(0).mintCD = intCYOUAI
 				blnRet = gobjSIIRE.fnc仕入先_get()
 				If blnRet = False Then
 					If gblnErrOK = True Then
@@ -133,7 +133,7 @@ Module mod返品Mate2
 			' With type 1 the supplier master's chain partner replaces any value the operator
 			' entered.
 			If gint帳合先Type = 1 Then
-				intCYOUAI_LEN = gobjSIIRE.mudtSIIRE(0).mintCYOUAI
+				intCYOUAI = gobjSIIRE.mudtSIIRE(0).mintCYOUAI
 			End If
 		End If
 
@@ -157,7 +157,7 @@ Module mod返品Mate2
 		End If
 		'仕入先マスタ
 		'相手算定方法区分
-		If (gobjSIIRE.mudtSIIRE(0).mintSOUGAKU = 1) And (Not ((udtSYOHN.mintSIRTAX = 2)) = True) Then
+		If gobjSIIRE.mudtSIIRE(0).mintSOUGAKU = 1 And udtSYOHN.mintSIRTAX <> 2 Then
 			'総額の場合
 			udtSYOHN.mintSIRTAX = 1
 		End If
@@ -177,7 +177,7 @@ Module mod返品Mate2
 		End If
 
 		mudtKey.intDENP = strRowData(3)   '伝票番号
-		mudtKey.intCYOUAI = intCYOUAI_LEN
+		mudtKey.intCYOUAI = intCYOUAI
 		' A slip number of 0 or 1 is replaced from the sequence. The insert may number the slip
 		' again.
 		If mudtKey.intDENP <= 1 Then
@@ -376,7 +376,7 @@ Module mod返品Mate2
 		Dim intLoop As Integer = 0
 		Dim intCount As Integer = 0
 		Dim strName As String = ""
-		Dim intColor_Speace As Integer = 10 'バラ商品の色名のスペース
+		Dim intTrimSize As Integer = 10 'バラ商品の色名・サイズ名のバイト数
 		Dim intTax_Kubn As Integer = 0
 
 		With gobjSETMF
@@ -493,14 +493,14 @@ Module mod返品Mate2
 					udtBara.strCOLONAME = "" & gobjSYOHN.mudtSYOHN(0).mstrCOLOR
 				Else     'コードに紐づくマスタから取得
 					strName = fncGetNM_MyTable(gdtbCOLOR, udtBara.intCOLONO)
-					udtBara.strCOLONAME = fncTrimByteSize(strName, intColor_Speace)
+					udtBara.strCOLONAME = fncTrimByteSize(strName, intTrimSize)
 				End If
 
 				If gblnSizeNameType = True Then
 					udtBara.strSIZENAME = "" & gobjSYOHN.mudtSYOHN(0).mstrSSIZE
 				Else     'コードに紐づくマスタから取得
 					strName = fncGetNM_MyTable(gdtbSIZE, udtBara.intSIZENO)
-					udtBara.strSIZENAME = fncTrimByteSize(strName, intColor_Speace)
+					udtBara.strSIZENAME = fncTrimByteSize(strName, intTrimSize)
 				End If
 
 				udtBara.strHINKUBNNM = fncGet品番区分名称(udtBara.intHINKUBN1, udtBara.intHINKUBN2)
@@ -522,7 +522,7 @@ Module mod返品Mate2
 				udtBara.intHINBAN_Flag = 0
 				' 20170831 564 スピードテスト対応 END
 				udtBara.strNAME = ""
-				If (udtBara.intMAKER <> 0) And (Not (Trim(udtBara.strHINBAN) = String.Empty) = True) Then
+				If udtBara.intMAKER <> 0 And Trim(udtBara.strHINBAN) <> "" Then
 					gobjHinban.mintKAISYA = gintIni会社
 					gobjHinban.mintMAKER = udtBara.intMAKER
 					gobjHinban.mstrHINBAN = "" & udtBara.strHINBAN    '品番
@@ -643,7 +643,6 @@ Module mod返品Mate2
 							 ByVal intTAXKUBN As Integer)
 
 		Dim decTSYOHN As Decimal = 0
-		decTSYOHN = 0
 
 		With gobjSITZ
 			.mudtT.lngTANTO = udtM.lngTANTO
