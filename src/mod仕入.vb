@@ -45,13 +45,10 @@ Module mod仕入
 
         Dim blnRet As Boolean
 
-        Dim strSHNCODE As String = modToDB.fncMake1Line(strRowData)
-
         '------単位変換-----------------------------------------------------------------------
 
         Dim udtM As Data_M = New Data_M
         Dim intBaraRet As Integer '--> バラの追加結果
-        Dim intDelCode As Integer = 0
         Dim intTorihiki As Integer = 1
         Dim intCYOUAI As Integer = 0
         Dim intSIIRE As Integer = 0

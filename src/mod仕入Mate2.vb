@@ -48,12 +48,8 @@ Module mod仕入Mate2
         ' least 13 fields. Fields 11 and 12 are optional prices; fields 1, 3, 5, 6 and 8 must be
         ' numeric or CInt, CDec or CLng throws.
         Dim blnFind As Boolean
-        Dim strSQL As String
         Dim strWork As String
         Dim intDCol_No As Integer
-
-        strSQL = fncMake1Line(strRowData)
-
 
         Dim udtM1 As clsSITZ.ClsSITZ.Data_M
         Dim intReturnCD As Integer
@@ -446,11 +442,8 @@ Module mod仕入Mate2
 
 
         Dim blnFind As Boolean
-        Dim strSQL As String
         Dim strWork As String
         Dim intDCol_No As Integer
-
-        strSQL = fncMake1Line(strRowData)
 
         Dim udtM As clsHACY.ClsHACY.Data_M
 

@@ -22,7 +22,6 @@ Module mod返品
         Dim udtM As New clsSITZ.ClsSITZ.Data_M
         Dim intSIIRE As Integer = 0  '仕入先コードchk用
         Dim intHENKUBN As Integer = 2     '返品区分
-        Dim intTENPO As Integer = 0       '店舗コードchk用
         Dim decDKIN As Decimal      'データの原価単価保持用
         Dim decUKIN As Decimal      'データの売価単価保持用
         Dim intTAXCOMP As Integer   '仕入先マスタの税額計算方法
@@ -316,7 +315,6 @@ Module mod返品
         Dim blnAdd As Boolean = True        'バラデータ追加フラグ
         Dim blnExist As Boolean             '商品マスタ読込み用フラグ
         Dim ix_set As Integer = 0           'セットマスタIndex
-        Dim ix_goods As Integer = 0         '商品マスタIndex
         '親データを基にセットマスタを読込み････
         gobjSETMF.mintKaisya = udtSYOHN.mintKAISYA          '会社コード
         gobjSETMF.mintTenpo = udtSYOHN.mintTENPO

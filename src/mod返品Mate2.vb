@@ -27,8 +27,6 @@ Module mod返品Mate2
 
 		Dim blnRet As Boolean
 
-		Dim strM As String = fncMake1Line(strRowData)
-
 		Dim udtM As New clsSITZ.ClsSITZ.Data_M
 		Dim intKubn As Integer = 2
 		Dim intBara As Integer = 0
@@ -377,7 +375,6 @@ Module mod返品Mate2
 		Dim intCount As Integer = 0
 		Dim strName As String = ""
 		Dim intTrimSize As Integer = 10 'バラ商品の色名・サイズ名のバイト数
-		Dim intTax_Kubn As Integer = 0
 
 		With gobjSETMF
 			.mintKaisya = udtSYOHN.mintKAISYA
