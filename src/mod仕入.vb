@@ -352,8 +352,8 @@ Module mod仕入
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function fncAdd仕入バラ(udtM As Data_M, udtSYOHN As mclsSYOHN.Data) As Integer
-        ' flgIMD is always True, so a component is added even when its product lookup fails.
-        Dim flgIMD As Boolean = True
+        ' blnAdd is always True, so a component is added even when its product lookup fails.
+        Dim blnAdd As Boolean = True
         Dim blnRet As Boolean
         Dim udtBara As Data_M = New Data_M
 
@@ -394,7 +394,7 @@ Module mod仕入
 
             blnRet = gobjSYOHN.fnc商品_get()
 
-            If blnRet Or flgIMD Then
+            If blnRet Or blnAdd Then
 
                 ' Components share the parent's line number and are told apart by BGYO.
                 udtBara.intLine = udtM.intLine

@@ -49,7 +49,7 @@ Module mod仕入Mate2
         ' numeric or CInt, CDec or CLng throws.
         Dim blnFind As Boolean
         Dim strWork As String
-        Dim intDCol_No As Integer
+        Dim intTorihiki As Integer
 
         Dim udtM1 As clsSITZ.ClsSITZ.Data_M
         Dim intReturnCD As Integer
@@ -64,7 +64,7 @@ Module mod仕入Mate2
 
         udtM1 = New clsSITZ.ClsSITZ.Data_M
         intB = 0          'リピートカウンタ
-        intDCol_No = 1
+        intTorihiki = 1
         intReturnCD = 0
         intTAXCOMP = 0
         intTAXKUBN = 0
@@ -86,7 +86,7 @@ Module mod仕入Mate2
 
 
         If strRowData(0) = "23" Then
-            intDCol_No = 11     '商品券の場合、１１
+            intTorihiki = 11     '商品券の場合、１１
         End If
 
         '帳合先取得 データより 2012.06.05
@@ -195,7 +195,7 @@ Module mod仕入Mate2
         With mudtKey
             .intS_DATE = gintPC処理日
             .intTENPO = CInt(strRowData(1))
-            .intKUBN = intDCol_No
+            .intKUBN = intTorihiki
             .intSIIRE = intMOTOSIRE
             .intDDATE = CInt("20" & strRowData(6))
             .intDENP = CInt(strRowData(3))
@@ -443,7 +443,7 @@ Module mod仕入Mate2
 
         Dim blnFind As Boolean
         Dim strWork As String
-        Dim intDCol_No As Integer
+        Dim intTorihiki As Integer
 
         Dim udtM As clsHACY.ClsHACY.Data_M
 
@@ -460,7 +460,7 @@ Module mod仕入Mate2
 
         udtM1 = New clsSITZ.ClsSITZ.Data_M
         intB = 0          'リピートカウンタ
-        intDCol_No = 1
+        intTorihiki = 1
         intReturnCD = 0
         intTAXCOMP = 0
         intTAXKUBN = 0
@@ -484,7 +484,7 @@ Module mod仕入Mate2
 
 
         If strRowData(0) = "23" Then
-            intDCol_No = 11     '商品券の場合、１１
+            intTorihiki = 11     '商品券の場合、１１
         End If
 
         '帳合先取得 データより 2012.06.05
@@ -563,7 +563,7 @@ Module mod仕入Mate2
         With mudtKey
             .intS_DATE = gintPC処理日
             .intTENPO = CInt(strRowData(1))
-            .intKUBN = intDCol_No
+            .intKUBN = intTorihiki
             .intSIIRE = intMOTOSIRE
             .intDDATE = CInt("20" & strRowData(6))
             .intDENP = CInt(strRowData(3))

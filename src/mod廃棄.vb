@@ -16,9 +16,9 @@ Module mod廃棄
 
         Dim intRet As Integer = 0
         Dim intDenpType As Integer = 11
-        Dim intOkid As Integer = 1
-        Dim intLocke As Integer = 1
-        Dim intKmf1 As Integer = 0
+        Dim intFRKUBN As Integer = 1
+        Dim intSKUBN As Integer = 1
+        Dim intZKOSIN As Integer = 0
         Dim intNDate As Integer = 0
 
         Dim intErrHaikibara As Integer = 0  '廃棄バラcheck Err
@@ -105,10 +105,10 @@ Module mod廃棄
             .decUKEIS = modMyTool.fncRound(.decUKINS * .decKOSU, 0, gintRound移動_売価)
 
 
-            .intFRKUBN = intOkid
-            .intSKUBN = intLocke
+            .intFRKUBN = intFRKUBN
+            .intSKUBN = intSKUBN
             .strMEMO = ""
-            .intZKOSIN = intKmf1
+            .intZKOSIN = intZKOSIN
 
             .intNDATE = intNDate
 
